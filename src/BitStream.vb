@@ -56,8 +56,8 @@ Class BitStream
                 Dim aux() As Byte = b
 
                 ' Array.Resize gives aux a new array, so b keeps its size. A partly filled
-                ' byte is left out because count has not moved past it.
-                Array.Resize(aux, count)
+                ' last byte is kept.
+                Array.Resize(aux, count + If(pos > 1, 1, 0))
                 Return aux
             End If
         End Get

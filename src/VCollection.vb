@@ -58,12 +58,10 @@ Friend Class VCollection
 			If allowDups Then
 				newinternalKey = BuildInternalKey(newKey)
 				ChangeItemKey(vt, newinternalKey)
-				' The first duplicate creates the key list, and the plain key is registered first
-				' so it counts as occurrence 1.
-				If keys Is Nothing Then
-					keys = New VKeyCollection
-					keys.Add(newKey, newKey)
-				End If
+				' The first duplicate of a key registers the plain key first, so it counts as
+				' occurrence 1.
+				If keys Is Nothing Then keys = New VKeyCollection
+				If keys.Exists(newKey) = 0 Then keys.Add(newKey, newKey)
 				keys.Add(newKey, newinternalKey)
 				vt.sInternalkey = newinternalKey
 			Else
@@ -147,11 +145,11 @@ Friend Class VCollection
 			If index = 1 Then
 				Try
 					If Me.Contains(key) Then
-						MyBase.SetItem(MyBase.IndexOf(MyBase.Item(key)), value)
+						Me.Item(Me.IndexOf(MyBase.Item(key))) = value
 					Else
 						If Not keys Is Nothing Then
 							k = keys.Item(key, 0)
-							MyBase.SetItem(MyBase.IndexOf(MyBase.Item(k)), value)
+							Me.Item(Me.IndexOf(MyBase.Item(k))) = value
 						Else
 							Throw New KeyNotFoundException("Path = '" & key & "'")
 						End If
@@ -163,14 +161,12 @@ Friend Class VCollection
 				If Not keys Is Nothing Then
 					k = keys.Item(key, index - 1)
 					If Me.Contains(k) Then
-						MyBase.SetItem(MyBase.IndexOf(MyBase.Item(k)), value)
+						Me.Item(Me.IndexOf(MyBase.Item(k))) = value
 						Exit Property
 					End If
 				End If
 				Throw New KeyNotFoundException("Path = '" & key & "'")
 			End If
-			value.sKey = key
-			value.sInternalkey = k
 		End Set
 	End Property
 
@@ -236,7 +232,7 @@ Friend Class VCollection
 		isSorted = False
 		For i = 1 To Me.Count - 1
 			vt = MyBase.Item(i)
-			If vt.sKey.CompareTo(MyBase.Item(i - 1).sInternalkey) < 0 Then
+			If vt.sInternalkey.CompareTo(MyBase.Item(i - 1).sInternalkey) < 0 Then
 				' The 0-based insertion point plus 1 gives the 1-based target. That target lies
 				' before the item's current position, so ReIndex places it exactly there.
 				Me.ReIndex(vt, FindIndexForSortedKey(vt.sInternalkey, 0, i - 1) + 1)
@@ -253,10 +249,8 @@ Friend Class VCollection
 			item.sInternalkey = item.sKey
 			itemexists = Me.Contains(item.sKey)
 			If itemexists AndAlso allowDups Then 'need to "fix" prior elements if necessary
-				If keys Is Nothing Then
-					keys = New VKeyCollection
-					keys.Add(item.sKey, item.sKey)
-				End If
+				If keys Is Nothing Then keys = New VKeyCollection
+				If keys.Exists(item.sKey) = 0 Then keys.Add(item.sKey, item.sKey)
 				item.sInternalkey = BuildInternalKey(item.sKey)
 				MyBase.Add(item)
 				keys.Add(item.sKey, item.sInternalkey)
@@ -288,7 +282,7 @@ Friend Class VCollection
 	Public Sub InsertAt(ByVal index As Integer, ByVal item As VTree) 'for UnsortedCollection only
 		If isSorted Then Throw New InvalidOperationException("Cannot arbitrarily position an element of a sorted collection")
 		Me.Add(item)
-		Me.ReIndex(item, index - 1)
+		Me.ReIndex(item, index)
 	End Sub
 
 	Public Overloads Sub Remove(ByVal key As String, ByVal index As Integer)

@@ -47,17 +47,19 @@ Friend Class VCollection
 		Dim newinternalKey As String
 
 		If newKey.Length = 0 Then Throw New ArgumentException("Cannot assign a null key")
-		' The old entry is dropped before re-keying so the key list never keeps an internal key
-		' the item no longer has.
-		If Not keys Is Nothing Then keys.Remove(vt.sKey, vt.sInternalkey)
 		Try
 			ChangeItemKey(vt, newKey)
+			' The old entry is dropped once the item has its new key, so the key list never keeps
+			' an internal key the item no longer has, and a failed re-key leaves it as it was.
+			If Not keys Is Nothing Then keys.Remove(vt.sKey, vt.sInternalkey)
 			vt.sInternalkey = newKey
-			If keys?.Exists(newKey) > 0 Then keys.Add(newKey, newKey)
+			' The plain key stands first in its list, as occurrence 1.
+			If keys?.Exists(newKey) > 0 Then keys.Item(newKey).Insert(0, newKey)
 		Catch ex As ArgumentException
 			If allowDups Then
 				newinternalKey = BuildInternalKey(newKey)
 				ChangeItemKey(vt, newinternalKey)
+				If Not keys Is Nothing Then keys.Remove(vt.sKey, vt.sInternalkey)
 				' The first duplicate of a key registers the plain key first, so it counts as
 				' occurrence 1.
 				If keys Is Nothing Then keys = New VKeyCollection
@@ -261,7 +263,7 @@ Friend Class VCollection
 					MyBase.Add(item)
 					If Not keys Is Nothing Then
 						If keys.Exists(item.sKey) > 0 Then
-							keys.Add(item.sKey, item.sKey)
+							keys.Item(item.sKey).Insert(0, item.sKey)
 						End If
 					End If
 				End If

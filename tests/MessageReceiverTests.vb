@@ -83,6 +83,13 @@ Public Class MessageReceiverTests
         node.Key = "z"
         Assert.Same(node, root.Child("z"))
         Assert.Null(root.Child("b"))
+
+        ' A key given back to a child that shares it keeps both occurrences apart.
+        Dim second As VTree = root.AddChild("a")
+        root.Item(1).Key = "y"
+        root.Item(1).Key = "a"
+        Assert.Same(root.Item(1), root.Child("a", 1))
+        Assert.Same(second, root.Child("a", 2))
     End Sub
 
 End Class

@@ -53,8 +53,7 @@ Friend Class VCollection
 			' an internal key the item no longer has, and a failed re-key leaves it as it was.
 			If Not keys Is Nothing Then keys.Remove(vt.sKey, vt.sInternalkey)
 			vt.sInternalkey = newKey
-			' The plain key stands first in its list, as occurrence 1.
-			If keys?.Exists(newKey) > 0 Then keys.Item(newKey).Insert(0, newKey)
+			If keys?.Exists(newKey) > 0 Then keys.Add(newKey, newKey)
 		Catch ex As ArgumentException
 			If allowDups Then
 				newinternalKey = BuildInternalKey(newKey)
@@ -263,7 +262,7 @@ Friend Class VCollection
 					MyBase.Add(item)
 					If Not keys Is Nothing Then
 						If keys.Exists(item.sKey) > 0 Then
-							keys.Item(item.sKey).Insert(0, item.sKey)
+							keys.Add(item.sKey, item.sKey)
 						End If
 					End If
 				End If
@@ -328,7 +327,7 @@ Friend Class VCollection
 End Class
 
 ''' <summary>
-''' Maps each plain key to its internal keys in insertion order.
+''' Maps each plain key to its internal keys in insertion order, the plain key itself first.
 ''' </summary>
 Friend Class VKeyCollection
 	Inherits KeyedCollection(Of String, VKeyList)
@@ -404,6 +403,9 @@ Friend Class VKeyCollection
 			item = New VKeyList(key)
 			item.Add(subKey)
 			MyBase.Add(item)
+		ElseIf subKey = key Then
+			' The plain key is occurrence 1, whenever it comes.
+			item.Insert(0, subKey)
 		Else
 			item.Add(subKey)
 		End If

@@ -1,7 +1,7 @@
 Class BitStream
     Private b() As Byte = New Byte(-1) {}
     Private pos As Integer
-    Private s As Integer
+    Private size As Integer
 
     Private count As Integer
     ''' <summary>
@@ -13,8 +13,8 @@ Class BitStream
     }
 
     Public Sub New()
-        s = 4096
-        Array.Resize(Me.b, s)
+        size = 4096
+        Array.Resize(Me.b, size)
         Array.Clear(b, 0, b.Length)
         ' Byte 0 holds the marker, bytes 1-4 the length field, and bits start at byte 5.
         b(0) = &H7E
@@ -23,8 +23,8 @@ Class BitStream
     End Sub
 
     Public Sub New(data As Byte())
-        s = data.Length
-        Array.Resize(Me.b, s)
+        size = data.Length
+        Array.Resize(Me.b, size)
         data.CopyTo(b, 0)
         b(0) = &H7E
         pos = 1
@@ -65,9 +65,9 @@ Class BitStream
 
     Public Sub Insert(ByVal value As Boolean)
 
-        If count >= s Then
-            s += 4096
-            Array.Resize(Me.b, s)
+        If count >= size Then
+            size += 4096
+            Array.Resize(Me.b, size)
         End If
         If value Then
             b(count) = b(count) Or bBits(pos)

@@ -75,23 +75,23 @@ Friend Class VCollection
 	End Sub
 
 	Public Function ReIndex(ByVal vt As VTree, ByVal newIndex As Integer) As Integer
-		Dim _curidx, targetIndex As Integer
+		Dim currentIndex, targetIndex As Integer
 
 		targetIndex = 0
 		' Sort and Add clear isSorted before calling this, so they can still move items.
 		If isSorted Then Throw New InvalidOperationException("Cannot Reposition an element of a sorted collection")
 		' Positions are 1-based here, and in newIndex and in the return value.
-		_curidx = MyBase.IndexOf(vt) + 1
-		If _curidx > newIndex Then
+		currentIndex = MyBase.IndexOf(vt) + 1
+		If currentIndex > newIndex Then
 			targetIndex = newIndex
-		ElseIf _curidx < newIndex Then
+		ElseIf currentIndex < newIndex Then
 			' Removing the item first shifts later items down by one. Example: an item at 2 moved
 			' to 5 ends at 4, just before the element that was at 5.
 			targetIndex = newIndex - 1
 		Else
 			Return newIndex
 		End If
-		Me.RemoveItem(_curidx - 1)
+		Me.RemoveItem(currentIndex - 1)
 		Me.InsertItem(targetIndex - 1, vt)
 		Return targetIndex
 	End Function
@@ -172,13 +172,13 @@ Friend Class VCollection
 	End Property
 
 	Public Overloads Function Exists(ByVal key As String) As Boolean
-		Dim x As Boolean
+		Dim found As Boolean
 
-		x = MyBase.Contains(key)
-		If Not x AndAlso Not keys Is Nothing Then
+		found = MyBase.Contains(key)
+		If Not found AndAlso Not keys Is Nothing Then
 			Return keys.Exists(key) > 0
 		Else
-			Return x
+			Return found
 		End If
 	End Function
 
@@ -195,7 +195,7 @@ Friend Class VCollection
 	''' collection. Returns the 0-based insertion point, and 0 when the collection is empty.
 	''' </summary>
 	Private Function FindIndexForSortedKey(ByVal key As String, ByVal minIndex As Integer, ByVal maxIndex As Integer) As Integer
-		Dim low, high, midle As Integer
+		Dim low, high, middle As Integer
 
 		low = If(minIndex >= 0, minIndex, 0)
 		high = If(maxIndex >= 0, maxIndex, Me.Count - 1)
@@ -209,11 +209,11 @@ Friend Class VCollection
 				ElseIf key.CompareTo(MyBase.Item(high).sInternalkey) > 0 Then
 					FindIndexForSortedKey = high + 1
 				Else
-					midle = (low + high) \ 2
-                    If key.CompareTo(MyBase.Item(midle).sInternalkey) < 0 Then
-                        high = midle
+					middle = (low + high) \ 2
+                    If key.CompareTo(MyBase.Item(middle).sInternalkey) < 0 Then
+                        high = middle
                     Else
-                        low = midle + 1
+                        low = middle + 1
                     End If
                 End If
 			End While

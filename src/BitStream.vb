@@ -37,8 +37,7 @@ Class BitStream
             Return BitConverter.ToInt32(b, 1)
         End Get
         Set(ByVal value As Integer)
-            Dim newLength As Byte() = BitConverter.GetBytes(value)
-            newLength.CopyTo(b, 1)
+            BitConverter.GetBytes(value).CopyTo(b, 1)
         End Set
     End Property
 

@@ -5,7 +5,7 @@ Public Class MessageReceiver
 
     Public Sub New(totalLength As UInteger)
         If totalLength > 0 Then
-            ReDim bytes(CInt(CLng(totalLength) - 1))
+            ReDim bytes(CInt(totalLength - 1))
         End If
     End Sub
 

@@ -141,7 +141,6 @@ Friend Class VCollection
 		End Get
 		Set(ByVal value As VTree)
 			Dim k As String
-			k = key
 			If index <= 0 Then Throw New IndexOutOfRangeException("The Index basis is 1")
 			If index = 1 Then
 				Try
@@ -396,8 +395,7 @@ Friend Class VKeyCollection
 
 
 	Public Sub Add(key As String, subKey As String)
-		Dim item As VKeyList =
-					Me.Item(key)
+		Dim item As VKeyList = Me.Item(key)
 
 		If item Is Nothing Then
 			item = New VKeyList(key)
